@@ -27,7 +27,7 @@ Public Class Form1
     Dim hm As String
     Dim op_name As String
 
-    Public ReadOnly UnixEpoch As New DateTime(1970, 1, 1)
+    Public ReadOnly UnixEpoch As New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
 
 #Region "クラスメソッド"
     ''' <summary>
@@ -41,8 +41,8 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' The result keeps DateTimeKind.Unspecified from UnixEpoch, so a later ToUniversalTime treats
-    ''' it as local time and shifts it by the machine's UTC offset.
+    ''' The result keeps DateTimeKind.Utc from UnixEpoch, so a later ToUniversalTime leaves it
+    ''' unchanged.
     ''' </summary>
     Public Function FromUnixTime(ByVal unixTime As Long) As DateTime
         FromUnixTime = UnixEpoch.AddSeconds(unixTime)
@@ -92,10 +92,9 @@ Public Class Form1
         '******************
         Dim fileNo As Integer = FreeFile() + 4
         bbuf = ctestwin2zlog_in_name
-        ' Replace with Binary compare is case-sensitive, so the lower-case and upper-case
-        ' extensions are each tried.
-        bbuf = Replace(bbuf, ".lg8", "_ctestwin2zlog.all", , , CompareMethod.Binary)   'outファイルの用意
-        ctestwin2zlog_out_name = Replace(bbuf, ".LG8", "_ctestwin2zlog.all", , , CompareMethod.Binary)   'outファイルの用意
+        ' The extension is dropped whatever its case or name, so the output never replaces the input.
+        bbuf = System.IO.Path.ChangeExtension(bbuf, Nothing)   'outファイルの用意
+        ctestwin2zlog_out_name = bbuf & "_ctestwin2zlog.all"   'outファイルの用意
 
         FileOpen(f_o, ctestwin2zlog_out_name, OpenMode.Output)
         ' 170 is the size of one InType3 record, counting each fixed-string character as one byte.
@@ -252,7 +251,7 @@ Public Class Form1
             buf += buf1
             buf += Strings.Left(buf2 & Space(8), 8)        'rst
             buf += my_buf1
-            buf += Strings.Left(buf3 & Space(7), 8)
+            buf += Strings.Left(buf3 & Space(8), 8)
             buf += "-" & Space(5) & "-" & Space(5)
 
             buf += Strings.Left(band & Space(5), 5) & Strings.Left(mode & Space(5), 5) & "1  "

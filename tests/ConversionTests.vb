@@ -50,26 +50,30 @@ Public Class ConversionTests
         End Using
     End Function
 
-    <Fact>
-    Public Sub ConvertsLogToAllFileAndWritesCount()
-        Dim input = Path.Combine(Folder, "test.LG8")
+    <Theory>
+    <InlineData("test.LG8")>
+    <InlineData("test.Lg8")>
+    Public Sub ConvertsLogToAllFileAndWritesCount(inputName As String)
+        Dim input = Path.Combine(Folder, inputName)
         File.WriteAllBytes(input, Lg8(
             {"JA1ABC", "599100", "599013", 0, 2, 1591013100, "", "7.025MHz"},
             {"JR2XYZ", "5910", "5913", 2, 4, 1591016700, "TARO", "JA3AAA 14.200MHz"},
-            {"JH4QRP", "599045", "599013", 0, 15, 1591020360, "HANAKO", ""}))
+            {"JH4QRP", "599045", "599013", 0, 15, 1591020360, "HANAKO", ""},
+            {"JA5NEW", "599001", "599", 0, 9, 1591020420, "", ""}))
         File.WriteAllText(IniName, "[ctestwin2zlog.ini]" & vbLf & "ctestwin2zlog_in_name=" & input & vbLf)
 
         Assert.Equal(0, Run())
 
         Assert.Equal(String.Join(vbCrLf,
             "zLog for Windows  Time=UTC   from ctestwin2zlog.exe  ver: 0.04   @EVVOTEC",
-            "2020/06/01 03:05 JA1ABC       599 100     599 013     -     -     7    CW   1   (7025)",
-            "2020/06/01 04:05 JR2XYZ       59  10      59  13      -     -     14   SSB  1   JA3AAA %%TARO%%  (14200)",
-            "2020/06/01 05:06 JH4QRP       599 045     599 013     -     -     10GHzCW   1   %%HANAKO%%",
+            "2020/06/01 12:05 JA1ABC       599 100     599 013     -     -     7    CW   1   (7025)",
+            "2020/06/01 13:05 JR2XYZ       59  10      59  13      -     -     14   SSB  1   JA3AAA %%TARO%%  (14200)",
+            "2020/06/01 14:06 JH4QRP       599 045     599 013     -     -     10GHzCW   1   %%HANAKO%%",
+            "2020/06/01 14:07 JA5NEW       599 001     599         -     -     50   CW   1  ",
             ""), File.ReadAllText(Path.Combine(Folder, "test_ctestwin2zlog.all")))
         Dim ini = File.ReadAllText(IniName)
         Assert.Contains("ctestwin2zlog_in_name=" & input, ini)
-        Assert.Contains("qso_su_str=3", ini)
+        Assert.Contains("qso_su_str=4", ini)
     End Sub
 
     <Theory>
