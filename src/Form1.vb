@@ -106,7 +106,7 @@ Public Class Form1
         FileGet(fileNo, ch3, -1)       'ヘッダー部書き込み
         ' The count is a little-endian 16-bit value: bytes 44 and 1 give 44 + 1 * 256 = 300
         ' contacts. A count of zero skips the loop, so only the header line is written.
-        QSO_su = CInt(ch3.qso_su_1) + (ch3.qso_su_2 * 256)
+        QSO_su = ch3.qso_su_1 + (ch3.qso_su_2 * 256)
 
         'データー部の処理
         For cnt As Integer = 1 To QSO_su
@@ -121,8 +121,8 @@ Public Class Form1
             calls_ = Trim(fNullCut(cd3.callsign_))
             ur_number = Trim(fNullCut(cd3.ur_number_))
             my_number = Trim(fNullCut(cd3.my_number_))
-            fp1 = CInt(cd3.mode_)
-            fp2 = CInt(cd3.band_)
+            fp1 = cd3.mode_
+            fp2 = cd3.band_
             op_name = Trim(fNullCut(cd3.op_name_))
 
             rmks = Trim(fNullCut(cd3.rmks_))
@@ -220,7 +220,7 @@ Public Class Form1
             Dim epoch As Double = t1_ + t2_ + t3_ + t4_
 
 
-            tmp = CDate(FromUnixTime(epoch)).ToUniversalTime.ToString
+            tmp = FromUnixTime(epoch).ToUniversalTime.ToString
             ' Relies on the current culture printing the date and time separated by one space,
             ' with the hour before the first colon.
             tmp1 = tmp.Split(" ") : in_ymd = Trim(tmp1(0))
