@@ -277,8 +277,7 @@ Module Module1
     'iniファイル　書込関数
 
     Public Sub PutIni(ByVal ApName As String, ByVal KeyName As String, ByVal Param As String, ByVal Filename As String)
-        Dim RetInt As Integer
-        RetInt = WritePrivateProfileString(ApName, KeyName, Param, Filename)
+        Call WritePrivateProfileString(ApName, KeyName, Param, Filename)
 
     End Sub
 
