@@ -6,8 +6,8 @@ Public Class Form1
     Dim rmks As String
     Dim dupe_flag As Integer
     Dim utc_jst_flag As String
-    Dim fp1 As Integer
-    Dim fp2 As Integer
+    Dim mode_code As Integer
+    Dim band_code As Integer
     Dim mode As String
     Dim band As String
     Dim his As String
@@ -121,14 +121,14 @@ Public Class Form1
             calls_ = Trim(fNullCut(cd3.callsign_))
             ur_number = Trim(fNullCut(cd3.ur_number_))
             my_number = Trim(fNullCut(cd3.my_number_))
-            fp1 = cd3.mode_
-            fp2 = cd3.band_
+            mode_code = cd3.mode_
+            band_code = cd3.band_
             op_name = Trim(fNullCut(cd3.op_name_))
 
             rmks = Trim(fNullCut(cd3.rmks_))
 
             ' A code with no Case leaves mode as it was for the previous contact.
-            Select Case fp1
+            Select Case mode_code
                 Case 0
                     mode = "CW"
                 Case 1
@@ -155,7 +155,7 @@ Public Class Form1
                     mode = "FSK"
             End Select
 
-            Select Case fp2
+            Select Case band_code
                 Case 0
                     band = "1.9M"
                 Case 1
