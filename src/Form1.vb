@@ -81,8 +81,8 @@ Public Class Form1
         Dim out_hmrz As String = ""
         Dim dst_type As String = ""
 
-        Dim len_c As Integer
-        Dim len_call_h As Integer
+        Dim len_ur_number As Integer
+        Dim len_my_number As Integer
         Dim freq_tmp As String
         Dim multi_call As String
         Dim tmp1() As String
@@ -241,11 +241,11 @@ Public Class Form1
             ' three: "59100" gives "59" and "100", and "599100" gives "599" and "100". Math.Max
             ' keeps the Mid length from going negative on a short or empty number.
             If mode = "SSB" Or mode = "AM" Or mode = "FM" Then
-                len_c = Len(ur_number) : buf1 = Strings.Left(ur_number, 2) & Space(2) : buf2 = Mid(ur_number, 3, Math.Max(len_c - 2, 0))  ' 59受信
-                len_call_h = Len(my_number) : my_buf1 = Strings.Left(my_number, 2) & Space(2) : buf3 = Mid(my_number, 3, Math.Max(len_call_h - 1, 0)) '59送信
+                len_ur_number = Len(ur_number) : buf1 = Strings.Left(ur_number, 2) & Space(2) : buf2 = Mid(ur_number, 3, Math.Max(len_ur_number - 2, 0))  ' 59受信
+                len_my_number = Len(my_number) : my_buf1 = Strings.Left(my_number, 2) & Space(2) : buf3 = Mid(my_number, 3, Math.Max(len_my_number - 1, 0)) '59送信
             Else
-                len_c = Len(ur_number) : buf1 = Strings.Left(ur_number, 3) & Space(1) : buf2 = Mid(ur_number, 4, Math.Max(len_c - 3, 0))  ' nnn受信
-                len_call_h = Len(my_number) : my_buf1 = Strings.Left(my_number, 3) & Space(1) : buf3 = Mid(my_number, 4, Math.Max(len_call_h - 3, 0)) '013送信
+                len_ur_number = Len(ur_number) : buf1 = Strings.Left(ur_number, 3) & Space(1) : buf2 = Mid(ur_number, 4, Math.Max(len_ur_number - 3, 0))  ' nnn受信
+                len_my_number = Len(my_number) : my_buf1 = Strings.Left(my_number, 3) & Space(1) : buf3 = Mid(my_number, 4, Math.Max(len_my_number - 3, 0)) '013送信
             End If
 
             buf += buf1
