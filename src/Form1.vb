@@ -91,9 +91,8 @@ Public Class Form1
 
         '******************
         Dim fileNo As Integer = FreeFile() + 4
-        bbuf = ctestwin2zlog_in_name
         ' The extension is dropped whatever its case or name, so the output never replaces the input.
-        bbuf = System.IO.Path.ChangeExtension(bbuf, Nothing)   'outファイルの用意
+        bbuf = System.IO.Path.ChangeExtension(ctestwin2zlog_in_name, Nothing)   'outファイルの用意
         ctestwin2zlog_out_name = bbuf & "_ctestwin2zlog.all"   'outファイルの用意
 
         FileOpen(f_o, ctestwin2zlog_out_name, OpenMode.Output)
