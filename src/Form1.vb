@@ -41,8 +41,7 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' The result keeps DateTimeKind.Utc from UnixEpoch, so a later ToUniversalTime leaves it
-    ''' unchanged.
+    ''' The result keeps DateTimeKind.Utc from UnixEpoch, so it is already UTC.
     ''' </summary>
     Public Function FromUnixTime(ByVal unixTime As Long) As DateTime
         FromUnixTime = UnixEpoch.AddSeconds(unixTime)
@@ -219,7 +218,7 @@ Public Class Form1
             Dim epoch As Double = t1_ + t2_ + t3_ + t4_
 
 
-            tmp = FromUnixTime(epoch).ToUniversalTime.ToString
+            tmp = FromUnixTime(epoch).ToString
             ' Relies on the current culture printing the date and time separated by one space,
             ' with the hour before the first colon.
             tmp1 = tmp.Split(" ") : in_ymd = Trim(tmp1(0))
